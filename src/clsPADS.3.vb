@@ -382,9 +382,9 @@ Partial Public Class clsPADS
                                         Case "CLOSED"
                                             ' Piece coordinates are offset by the system origin
                                             ' plus the line's own origin.
-                                            lineDataPiece.ToUDT(outline, Me.SystemParams.Origin.X + lnData.Origin.X, Me.SystemParams.Origin.Y + lnData.Origin.Y, , False)
+                                            lineDataPiece.ToUDT(outline, Me.SystemParams.Origin.X + lnData.Origin.X, Me.SystemParams.Origin.Y + lnData.Origin.Y, Nothing, False)
                                         Case "CIRCLE"
-                                            lineDataPiece.ToUDT(outline, Me.SystemParams.Origin.X + lnData.Origin.X, Me.SystemParams.Origin.Y + lnData.Origin.Y, , False)
+                                            lineDataPiece.ToUDT(outline, Me.SystemParams.Origin.X + lnData.Origin.X, Me.SystemParams.Origin.Y + lnData.Origin.Y, Nothing, False)
                                         ' Each board cutout piece gets its own extrusion.
                                         ' cutoutNo is not reset per layer, so cutout names
                                         ' stay unique across the board.
@@ -396,7 +396,7 @@ Partial Public Class clsPADS
                                             cutout.zMinDef = cwUDTDEF.clsExtrusion.enmZdefinition.zdefExplict
                                             cutout.zMaxDef = cwUDTDEF.clsExtrusion.enmZdefinition.zdefAuto
                                             cutout.zMinLayer = udtLayerIdx
-                                            lineDataPiece.ToUDT(cutout, Me.SystemParams.Origin.X + lnData.Origin.X, Me.SystemParams.Origin.Y + lnData.Origin.Y, , False)
+                                            lineDataPiece.ToUDT(cutout, Me.SystemParams.Origin.X + lnData.Origin.X, Me.SystemParams.Origin.Y + lnData.Origin.Y, Nothing, False)
                                     End Select
                                 Next
                             Next
@@ -794,7 +794,7 @@ Partial Public Class clsPADS
     ''' call, which makes it a peek. Returns "" once both the cache and the reader are
     ''' exhausted, or when the reader is Nothing.
     ''' </summary>
-    Public Shared Function ReadLineFromStream(ByVal IOStr As StreamReader, ByVal resetPos As Boolean) As String
+    Public Shared Function ReadLineFromStream(ByVal IOStr As StreamReader, Optional ByVal resetPos As Boolean = False) As String
         If IOStr Is Nothing Then Return ""
         Dim pStr As String
         pStr = ""

@@ -692,11 +692,6 @@ checkDrillSize:
             x = x.ToUpper.TrimStart("T".ToCharArray)
             Me.Origin = New Point(ConvertToDouble(x), ConvertToDouble(y))
             Me.TerminalNoOrigin = New Point(ConvertToDouble(nmx), ConvertToDouble(nmy))
-            ' Positions are marked metric unless the header units are Basic or None.
-            If HeaderUnits <> UnitsEnum.Basic And HeaderUnits <> UnitsEnum.None Then
-                Me.Origin.Units = UnitsEnum.Metric
-                Me.TerminalNoOrigin.Units = UnitsEnum.Metric
-            End If
             Me.PinNumber = pinnumber
 
         End Sub

@@ -201,7 +201,7 @@ Partial Public Class clsPADS
                                                 ' from mils when the units are mils, and are
                                                 ' otherwise taken as metric already.
                                                 If DrillSize < 381000 Then
-                                                    If Header.GetEnumFromVersion(Header.Version) <= FileHeader.PADSVersionEnum.PADSWinVer7 Then 'Assume metric earlier than Version 8-10
+                                                    If Header.GetEnumFromVersion(Header.Version) <= PADSVersion.PADSWinVer7 Then 'Assume metric earlier than Version 8-10
                                                         diameter = ConvertUnits(DrillSize, Units, UnitsEnum.Metric)
                                                     ElseIf Units = UnitsEnum.Mils Then
                                                         diameter = ConvertUnits(DrillSize, UnitsEnum.Mils, UnitsEnum.Metric) 'Probably Imperial value, but strange that header units being read as Mils when they are Metric in 8.5 - may should be Metric
@@ -323,16 +323,16 @@ Partial Public Class clsPADS
                                                     Dim p As Point
                                                     For Each padstack As clsPADS.PadStackData In pad.PadStacks
                                                         Select Case padstack.Shape
-                                                            Case PadStackData.ShapeEnum.Circle,
+                                                            Case PadStackData.ShapeEnum.Round,
                                                                     PadStackData.ShapeEnum.Square,
-                                                                    PadStackData.ShapeEnum.Rectangle,
-                                                                    PadStackData.ShapeEnum.Oblong,
-                                                                    PadStackData.ShapeEnum.Tear,
-                                                                    PadStackData.ShapeEnum.Octagon,
-                                                                    PadStackData.ShapeEnum.H,
-                                                                    PadStackData.ShapeEnum.Hdog,
-                                                                    PadStackData.ShapeEnum.Defined,
-                                                                    PadStackData.ShapeEnum.VeryLast
+                                                                    PadStackData.ShapeEnum.Annular,
+                                                                    PadStackData.ShapeEnum.Odd,
+                                                                    PadStackData.ShapeEnum.OvalFinger,
+                                                                    PadStackData.ShapeEnum.RectangularFinger,
+                                                                    PadStackData.ShapeEnum.RoundThermal,
+                                                                    PadStackData.ShapeEnum.SquareThermal,
+                                                                    PadStackData.ShapeEnum.RoundAntipad,
+                                                                    PadStackData.ShapeEnum.SquareAntipad
 
                                                                 Dim terminals As PinData() = partDecal.GetTerminalsFromPad(pad, allPinNumbers)
                                                                 ' Only padstacks at level -2 or 0 produce terminals;
@@ -346,7 +346,7 @@ Partial Public Class clsPADS
                                                                         ' hole itself is built from the pad data further
                                                                         ' down.
                                                                         If DrillSize < 381000 Then '381000, (basic) = 3810000 (smallest diameter metric)
-                                                                            If Header.GetEnumFromVersion(Header.Version) <= FileHeader.PADSVersionEnum.PADSWinVer7 Then 'Assume metric earlier than Version 8-10
+                                                                            If Header.GetEnumFromVersion(Header.Version) <= PADSVersion.PADSWinVer7 Then 'Assume metric earlier than Version 8-10
                                                                                 diam = ConvertUnits(DrillSize, Units, UnitsEnum.Metric)
                                                                             ElseIf Units = UnitsEnum.Mils Then
                                                                                 diam = ConvertUnits(DrillSize, UnitsEnum.Mils, UnitsEnum.Metric) 'Probably Imperial value, but strange that header units being read as Mils when they are Metric in 8.5 - may should be Metric

@@ -32,6 +32,7 @@ Partial Public Class clsPADS
         PADSLayoutV20052
         PADSLayoutV2007
         PADSLayoutV9
+        PADSWinVer7 = PADSLayoutV2007
     End Enum
 
 #End Region
@@ -273,7 +274,7 @@ Partial Public Class clsPADS
         ''' The header's second token becomes the layer number, so "LAYER 3" gives Number 3. A token
         ''' CInt cannot convert is ignored, and Number keeps its default.
         ''' </summary>
-        Public Function CreateInstance(Optional ByVal Header As String = "") As iMiscSection Implements iMiscSection.CreateInstance
+        Public Overloads Function CreateInstance(Optional ByVal Header As String = "") As iMiscSection Implements iMiscSection.CreateInstance
             Dim res As New Layer
             If Header <> "" Then
                 Dim arr() As String = SplitEntries(Header)
@@ -498,7 +499,7 @@ Partial Public Class clsPADS
             ''' <summary>
             ''' Ignores Header, because a colours block carries no number.
             ''' </summary>
-            Public Function CreateInstance(Optional ByVal Header As String = "") As iMiscSection Implements iMiscSection.CreateInstance
+            Public Overloads Function CreateInstance(Optional ByVal Header As String = "") As iMiscSection Implements iMiscSection.CreateInstance
                 Return New LayerColors
             End Function
         End Class
@@ -624,7 +625,7 @@ Partial Public Class clsPADS
             mChildInstances(newPos) = inst
         End Sub
 
-        Public Function CreateInstance(Optional ByVal Header As String = "") As iMiscSection Implements iMiscSection.CreateInstance
+        Public Overloads Function CreateInstance(Optional ByVal Header As String = "") As iMiscSection Implements iMiscSection.CreateInstance
             Dim res As New LayerData
             Return res
         End Function

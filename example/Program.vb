@@ -1,0 +1,68 @@
+' Does the host program's part: imports a PADS ASCII file into the host's board model, prints what
+' the model holds, and exports the model again as PADS ASCII.
+Imports cwPADSUDT
+Imports cwUDTDEF
+
+Module Program
+    Private Const Shown As Integer = 5
+
+    Function Main(ByVal args As String()) As Integer
+        If args.Length < 2 Then
+            Console.WriteLine("usage: PADSExample <in.asc> <out.asc>")
+            Return 2
+        End If
+
+        Dim errorEncountered As Boolean
+        Dim errors As clsImportError() = Nothing
+        Dim revisions As clsECADRevisions = New clsPADS().PADSFiletoUDT(args(0), errorEncountered, errors, False)
+        Dim board As clsBoard = revisions.objECAD.Boards(0)
+
+        Console.WriteLine("Board " & revisions.BoardName & ": " & board.Shape.nExtrusions & " outline extrusions, " &
+                          board.nComponents & " components, " & board.nPads & " pads, " & board.nVias & " vias, " &
+                          board.nTraces & " traces, " & board.nFilledAreas & " filled areas, " & board.nNotes & " notes, " &
+                          board.nHoles & " holes, " & board.nKeepOuts & " keepouts")
+        If revisions.objECAD.Layers IsNot Nothing Then
+            For Each layer As clsLayer In revisions.objECAD.Layers
+                Console.WriteLine("  layer " & layer.number & " " & layer.name & " (" & layer.type.ToString() & "): " & layer.height & " mm")
+            Next
+        End If
+        Show("component", board.Components)
+        Show("pad", board.Pads)
+        Show("via", board.Vias)
+        Show("trace", board.Traces)
+        Show("note", board.Notes)
+        Console.WriteLine("Errors: " & If(errorEncountered, "yes", "no"))
+        If errors IsNot Nothing Then
+            For Each err As clsImportError In errors
+                Console.WriteLine("  " & err.ErrorSeverity.ToString() & " " & err.ErrorCode.ToString() & " line " & err.ErrorLine & ": " & err.ErrorString)
+            Next
+        End If
+
+        clsPADS.FromUDT(revisions, clsPADS.UnitsEnum.Mils, False).ToFile(args(1))
+        Console.WriteLine("Exported to " & args(1))
+        Return 0
+    End Function
+
+    ''' <summary>Name and position (mm) of the first few items; a component shows its first instances.</summary>
+    Private Sub Show(ByVal kind As String, ByVal items As clsBaseComponent())
+        If items Is Nothing Then Return
+        For i As Integer = 0 To Math.Min(items.Length, Shown) - 1
+            Dim item As clsBaseComponent = items(i)
+            If item Is Nothing Then Continue For
+            Dim where As String = " at " & Format(item.Xpos) & ", " & Format(item.Ypos)
+            If TypeOf item Is clsComponent Then
+                where = ""
+                If item.Instances IsNot Nothing Then
+                    For Each inst As clsInstance In item.Instances
+                        where &= " " & inst.RefDes & " at " & Format(inst.Xpos) & ", " & Format(inst.Ypos) & " rot " & inst.Rotation & If(inst.OnTop, " top", " bottom")
+                    Next
+                End If
+            End If
+            Console.WriteLine("  " & kind & " " & item.Name & where)
+        Next
+    End Sub
+
+    Private Function Format(ByVal value As Double) As String
+        Return value.ToString("0.###")
+    End Function
+End Module

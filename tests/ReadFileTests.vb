@@ -1,0 +1,37 @@
+Imports Xunit
+
+Public Class ReadFileTests
+    <Fact>
+    Public Sub ReadFromFileParsesEverySection()
+        Dim pads As clsPADS = clsPADS.ReadFromFile(DataFile("board_mils.asc"))
+
+        Assert.Equal(clsPADS.UnitsEnum.Mils, pads.Header.Units)
+        Assert.Equal("testboard", pads.SystemParams.JobName)
+        Assert.Equal("HELLO BOARD", pads.Text(0).TextString)
+
+        Dim board As clsPADS.LineData = pads.Lines.FindByName("BOARD")
+        Assert.Equal({"CLOSED", "BRDCLS"}, board.Pieces.Select(Function(p) p.PieceType).ToArray())
+        Assert.Equal(4000.0, board.Pieces(0).Coords(2).X)
+        Assert.Equal("P", pads.Lines.FindByName("KEEPOUT1").Pieces(0).Restrictions)
+        Assert.Equal("COPCLS", pads.Lines.FindByName("COPPER1").Pieces(0).PieceType)
+
+        Assert.Equal("STANDARDVIA", pads.Vias(0).Name)
+        Assert.Equal(20.0, pads.Vias(0).DrillSize)
+        Assert.Equal({"DEC_A", "DEC_B"}, pads.PartDecals.Select(Function(d) d.Name).ToArray())
+        Assert.Equal(2, pads.PartDecals(0).Terminals.Length)
+        Assert.Equal(35.0, pads.PartDecals(0).Pads(0).PadStacks(0).DrillSize)
+        Assert.Equal({"RES_A", "CAP_B"}, pads.PartTypes.Select(Function(t) t.PartTypeName).ToArray())
+        Assert.Equal({"U1", "U2"}, pads.Parts.Select(Function(p) p.RefDesignator).ToArray())
+        Assert.True(pads.Parts(1).IsMirrored)
+        Assert.Equal(90.0, pads.Parts(1).Orientation)
+
+        Dim signal = pads.Routes(0).Signals(0)
+        Assert.Equal("NET1", signal.Name)
+        Assert.Equal(4, signal.PinPairs(0).RouteSegmentCount)
+        Assert.Equal("STANDARDVIA", signal.PinPairs(0).RouteSegments(1).Vianame)
+        Assert.Equal("GND", pads.CopperPours(0).SignalName)
+        Assert.Equal({"Top", "Bottom"}, pads.LayerInfo.Layers.Select(Function(l) l.LayerName).ToArray())
+        Assert.Equal(60.0, pads.LayerInfo.Layers(0).LayerThickness)
+        Assert.Equal("10k", pads.AttributeInfo.AttEntries(0).Properties("Value"))
+    End Sub
+End Class
