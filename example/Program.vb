@@ -14,7 +14,7 @@ Module Program
 
         Dim errorEncountered As Boolean
         Dim errors As clsImportError() = Nothing
-        Dim revisions As clsECADRevisions = New clsPADS().PADSFiletoUDT(args(0), errorEncountered, errors, False)
+        Dim revisions As clsECADRevisions = clsPADS.PADSFiletoUDT(args(0), errorEncountered, errors, False)
         Dim board As clsBoard = revisions.objECAD.Boards(0)
 
         Console.WriteLine("Board " & revisions.BoardName & ": " & board.Shape.nExtrusions & " outline extrusions, " &

@@ -164,7 +164,7 @@ Partial Public Class clsPADS
                 ' A ninth field of ".REUSE." marks a reuse instance. The reuse name or signal is
                 ' handed to every piece read below.
                 If Entries.Length > 8 AndAlso Entries(8) = ".REUSE." Then
-                    If Entries.Length = 10 Then Result.ReuseName = Entries(9)
+                    If Entries.Length >= 10 Then Result.ReuseName = Entries(9)
                     If Entries.Length = 11 Then Result.ReuseSignal = Entries(10)
                 End If
                 For j As Integer = 0 To Result.NoPieces - 1

@@ -300,6 +300,7 @@ Partial Public Class clsPADS
 
                 If PinPairs IsNot Nothing Then
                     For Each pp In PinPairs
+                        connectedPinPairs = Nothing
                         ' Arguments sit in parameter order, so thermalPinPairs receives the
                         ' two-segment bridges and connectedPinPairs receives the pieces cut at
                         ' thermal runs. This pass runs first because it sets HasUnroutedSegments

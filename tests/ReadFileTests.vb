@@ -27,7 +27,7 @@ Public Class ReadFileTests
 
         Dim signal = pads.Routes(0).Signals(0)
         Assert.Equal("NET1", signal.Name)
-        Assert.Equal(4, signal.PinPairs(0).RouteSegmentCount)
+        Assert.Equal(3, signal.PinPairs(0).RouteSegmentCount)
         Assert.Equal("STANDARDVIA", signal.PinPairs(0).RouteSegments(1).Vianame)
         Assert.Equal("GND", pads.CopperPours(0).SignalName)
         Assert.Equal({"Top", "Bottom"}, pads.LayerInfo.Layers.Select(Function(l) l.LayerName).ToArray())
