@@ -38,19 +38,25 @@ Module Program
             Next
         End If
 
-        clsPADS.FromUDT(revisions, clsPADS.UnitsEnum.Mils, False).ToFile(args(1))
+        ' swapName True on export gives each part type back the name that the import (swapName False)
+        ' stored as the body's part number.
+        clsPADS.FromUDT(revisions, clsPADS.UnitsEnum.Mils, True).ToFile(args(1))
         Console.WriteLine("Exported to " & args(1))
         Return 0
     End Function
 
-    ''' <summary>Name and position (mm) of the first few items; a component shows its first instances.</summary>
+    ''' <summary>Name and position (mm) of the first few items: a component's instances, a trace's start.</summary>
     Private Sub Show(ByVal kind As String, ByVal items As clsBaseComponent())
         If items Is Nothing Then Return
         For i As Integer = 0 To Math.Min(items.Length, Shown) - 1
             Dim item As clsBaseComponent = items(i)
             If item Is Nothing Then Continue For
             Dim where As String = " at " & Format(item.Xpos) & ", " & Format(item.Ypos)
-            If TypeOf item Is clsComponent Then
+            Dim name As String = If(TypeOf item Is clsNote, DirectCast(item, clsNote).Text, item.Name)
+            If TypeOf item Is clsTrace AndAlso item.Shape.Extrusions(0).nLineSegments > 0 Then
+                Dim first As clsLineSegment = item.Shape.Extrusions(0).LineSegments(0)
+                where = " from " & Format(first.x1) & ", " & Format(first.y1)
+            ElseIf TypeOf item Is clsComponent Then
                 where = ""
                 If item.Instances IsNot Nothing Then
                     For Each inst As clsInstance In item.Instances
@@ -58,7 +64,7 @@ Module Program
                     Next
                 End If
             End If
-            Console.WriteLine("  " & kind & " " & item.Name & where)
+            Console.WriteLine("  " & kind & " " & name & where)
         Next
     End Sub
 

@@ -292,7 +292,7 @@ Partial Public Class clsPADS
                         CoLast = GetCoordinate(x, y, temprs) ''this makes sure the last overlapped start coordinate gets stored first BEFORE the last overlapped end coordinate.
                         noArcs += 1
                         Dim CoLst() As CoOrdinateData, cols As CoOrdinateData
-                        CoLst = FromArc(lseg, Units, offsetx, offsety, offsetUnits, CoLast)
+                        CoLst = FromArc(lseg, Units, offsetx, offsety, Units, CoLast)
                         If Not CoLst Is Nothing Then
                             For Each cols In CoLst
                                 ReDim Preserve temprs(count)

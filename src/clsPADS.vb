@@ -415,6 +415,9 @@ Partial Public Class clsPADS
             padsInfo.FromUDTKeepout(objRevisions.objECAD, Units)
             padsInfo.FromUDTParts(objRevisions.objECAD, Units, SwapName, padsInfo)
             padsInfo.FromUDTText(objRevisions.objECAD, Units)
+            padsInfo.FromUDTVias(objRevisions.objECAD, Units)
+            padsInfo.FromUDTTraces(objRevisions.objECAD, Units)
+            padsInfo.FromUDTCopperPours(objRevisions.objECAD, Units)
 
 
             ' Find min point of the components, neglecting board perimeter

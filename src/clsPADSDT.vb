@@ -385,8 +385,10 @@ Partial Public Class clsPADS
                         Next
                     End If
                 End If
-                Me.NoTerminals = lNo
-                Me.Terminals = terms
+                If lNo > 0 Then
+                    Me.NoTerminals = lNo
+                    Me.Terminals = terms
+                End If
 
                 ' add pad/padstack 
                 If Me.NoTerminals > 0 Then

@@ -405,6 +405,7 @@ Partial Public Class clsPADS
                                                                                             'Add a padstack at location into the location of the smt pad
                                                                                             Dim udtPad0 As clsPad = objECAD.Boards(0).AddPad()
                                                                                             udtPad0.Name = udtPad.Name & ":" & Terms.PinNumber
+                                                                                            udtPad0.AssPinID = udtPad.AssPinID
                                                                                             udtPad0.Shape = udtPad.Shape.CopyNoSerialise
                                                                                             udtPad0.Instances(0) = New clsInstance()
                                                                                             udtPad0.Instances(0).parentComponent = udtPad0

@@ -105,10 +105,11 @@ Namespace cwUDTDEF
             Board
             BOARDOUTLINE
             Copper
+            ' A plated hole: pad drills and plated mounting holes, which export reads as VIA.
             Hole
-            VIA
+            VIA = Hole
+            CrossCount = Hole
             TypeBodyOnly
-            CrossCount
             Viacount
         End Enum
 
