@@ -113,15 +113,15 @@ NextProperty:
 
         Dim bf As Reflection.BindingFlags
         If GetBase = True Then
-            bf = Reflection.BindingFlags.Default
+            bf = Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance
 
         Else
-            bf = Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance
+            bf = Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public
 
         End If
 
         For Each t As Type In o.GetTypes
-            If t.GetType Is cls.GetType Then
+            If t Is cls.GetType Then
 
                 Return t.GetMembers(bf)
             End If
@@ -137,15 +137,15 @@ NextProperty:
 
         Dim bf As Reflection.BindingFlags
         If GetBase = True Then
-            bf = Reflection.BindingFlags.Default
+            bf = Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance
 
         Else
-            bf = Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance
+            bf = Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public
 
         End If
 
         For Each t As Type In o.GetTypes
-            If t.GetType Is cls.GetType Then
+            If t Is cls.GetType Then
 
                 Return t.GetEvents(bf)
             End If

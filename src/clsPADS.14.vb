@@ -630,8 +630,9 @@ Partial Public Class clsPADS
             dataStr = ""
 
             ' Records with empty text are not written at all. A record is three lines: the header,
-            ' the font face and the text. nDim is not written, and ReuseInstance is always written
-            ' as a number.
+            ' the font line (style[:height[:descent]] and face, or the face alone when no style was
+            ' read) and the text. nDim is not written, and ReuseInstance is always written as a
+            ' number.
             If Me.TextString <> "" Then
                 dataStr = dataStr & Me.Origin.ToString() & " "
                 dataStr = dataStr & Me.Orientation.ToString() & " "
@@ -650,7 +651,11 @@ Partial Public Class clsPADS
                 dataStr = dataStr & Me.ReuseInstance.ToString() & " "
 
                 IOStr.WriteLine(dataStr)
-                IOStr.WriteLine(Me.FontFace)
+                If Me.FontStyle <> "" Then
+                    IOStr.WriteLine(Me.FontStyle & If(Me.FontHeight <> 0 Or Me.FontDescent <> "", ":" & Me.FontHeight.ToString(), "") & If(Me.FontDescent <> "", ":" & Me.FontDescent, "") & " " & Me.FontFace)
+                Else
+                    IOStr.WriteLine(Me.FontFace)
+                End If
                 IOStr.WriteLine(Me.TextString)
             End If
 

@@ -35,3 +35,14 @@ Public Class ReadFileTests
         Assert.Equal("10k", pads.AttributeInfo.AttEntries(0).Properties("Value"))
     End Sub
 End Class
+
+Public Class LinesHeaderTests
+    <Fact>
+    Public Sub AReuseLinesHeaderKeepsBothReuseNameAndSignal()
+        Dim path As String = VariantOf("board_mils.asc", {"COPPER1          COPPER   0 0 1 0 GND", "COPPER1 COPPER 0 0 1 0 GND 0 .REUSE. INST1 RSIG"})
+
+        Dim copper As clsPADS.LineData = clsPADS.ReadFromFile(path).Lines.FindByName("COPPER1")
+
+        Assert.Equal({"INST1", "RSIG"}, {copper.ReuseName, copper.ReuseSignal})
+    End Sub
+End Class
