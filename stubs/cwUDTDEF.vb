@@ -452,6 +452,8 @@ Namespace cwUDTDEF
 
     Public Class clsExtrusion
         Public Enum enmExtrudeType
+            ' Outlines and pad or via lands have the default type, so a via instance keeps its
+            ' land and then its drill, the first extrusion with a type of its own.
             None = 0
             Board_Type = None
             etBrdOutline = None
