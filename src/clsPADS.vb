@@ -888,9 +888,9 @@ Partial Public Class clsPADS
         ' The exact top and bottom cases are handled apart so that Asin never gets a ratio pushed
         ' past ±1 by rounding, which would give NaN.
         If Math.Round(startPt.Y - centrePt.Y, DecimalPlaces) = Math.Round(mRadius, DecimalPlaces) Then
-            mArcStartAngle = 0
+            mArcStartAngle = 90.0
         ElseIf Math.Round(startPt.Y - centrePt.Y, DecimalPlaces) = Math.Round(-mRadius, DecimalPlaces) Then
-            mArcStartAngle = 180.0
+            mArcStartAngle = -90.0
         Else
             mArcStartAngle = Math.Asin((startPt.Y - centrePt.Y) / mRadius) / Math.PI * 180.0
         End If

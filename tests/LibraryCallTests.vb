@@ -74,6 +74,8 @@ Public Class LibraryCallTests
         Assert.Equal({"8.66,-5", "5,-8.66", "0,-10"}, xy(clsPADS.TesselateArc(30, start, centre, 90, clsPADS.UnitsEnum.Metric, False)))
         Assert.Equal({"10,0", "8.66,5", "5,8.66", "0,10"}, xy(clsPADS.TesselateArc(30, start, centre, -90, clsPADS.UnitsEnum.Metric, True)))
         Assert.Null(clsPADS.TesselateArc(30, start, centre, 0, clsPADS.UnitsEnum.Metric))
+        Assert.Equal({"0,5", "3.536,3.536", "5,0", "3.536,-3.536", "0,-5"}, xy(clsPADS.TesselateArc(45, New clsPADS.Point(0, 5, clsPADS.UnitsEnum.Metric), centre, 180, clsPADS.UnitsEnum.Metric, True)))
+        Assert.Equal({"0,-5", "-3.536,-3.536", "-5,0", "-3.536,3.536", "0,5"}, xy(clsPADS.TesselateArc(45, New clsPADS.Point(0, -5, clsPADS.UnitsEnum.Metric), centre, 180, clsPADS.UnitsEnum.Metric, True)))
     End Sub
 
     <Fact>
