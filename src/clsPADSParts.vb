@@ -385,15 +385,14 @@ Partial Public Class clsPADS
                                                                                 holeOnBoard.Ypos = pinY
                                                                             End If
                                                                             ' Pins are stored once per component, keyed
-                                                                            ' "Name:PinNumber". The stored offset is the one
-                                                                            ' rotated by the first instance that reached the
-                                                                            ' pin, because later instances find the ID already
-                                                                            ' present.
+                                                                            ' "Name:PinNumber". The stored offset is the
+                                                                            ' terminal's own offset in the decal, unturned by
+                                                                            ' any instance.
                                                                             If Not ComponentContainsPin(objBaseComponent.Name & ":" & Terms.PinNumber, objBaseComponent) Then
                                                                                 Dim udtPin As clsPin = objBaseComponent.AddPin
                                                                                 udtPin.ID = objBaseComponent.Name & ":" & Terms.PinNumber
-                                                                                udtPin.Xpos = p.ConvertUnits(UnitsEnum.Metric).X
-                                                                                udtPin.Ypos = p.ConvertUnits(UnitsEnum.Metric).Y
+                                                                                udtPin.Xpos = Terms.Origin.ConvertUnits(UnitsEnum.Metric).X
+                                                                                udtPin.Ypos = Terms.Origin.ConvertUnits(UnitsEnum.Metric).Y
                                                                             End If
 
                                                                             'If there is a pad on the BoardBase (if objECAD.Boards(o).Pads is nothing then placeholder does not yet exist)

@@ -81,6 +81,15 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub PadsOfATurnedMirroredPartStayPutAfterExportAndImport()
+        Dim path As String = IO.Path.GetTempFileName()
+        clsPADS.FromUDT(Import(DataFile("board_mils.asc")), clsPADS.UnitsEnum.Mils, True).ToFile(path)
+        Dim padsAt = Function(board As clsBoard) board.Pads.Select(Function(p) Math.Round(p.Xpos, 3) & "," & Math.Round(p.Ypos, 3)).OrderBy(Function(xy) xy).ToArray()
+
+        Assert.Equal(padsAt(Import(DataFile("board_mils.asc")).objECAD.Boards(0)), padsAt(Import(path).objECAD.Boards(0)))
+    End Sub
+
+    <Fact>
     Public Sub SwapNameChoosesWhichNameBecomesThePartType()
         Dim pads As clsPADS = ExportAndRead(Import(DataFile("board_mils.asc")), clsPADS.UnitsEnum.Mils, False)
 
