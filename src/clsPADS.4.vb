@@ -52,9 +52,9 @@ Partial Public Class clsPADS
                 End If
             Next
         Else
-            ' With no routing layers, a single default layer at height 0 still carries the board
-            ' outline.
-            AddDefaultLayer(0, Lines.GetByType(LineDataCollection.LineDataTypeEnum.BOARD))
+            ' With no routing layers, default layers TOP and BOTTOM are numbered 1 and 2, as in
+            ' the file, and TOP carries the board outline.
+            AddDefaultLayer(1, Lines.GetByType(LineDataCollection.LineDataTypeEnum.BOARD))
         End If
 
         Return Retvalue

@@ -98,6 +98,19 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub AFileWithoutLayerInformationPutsLevelOneOnTheTopLayer()
+        Dim text As String = IO.File.ReadAllText(DataFile("board_mils.asc"))
+        Dim layerBlock As String = text.Substring(text.IndexOf("LAYER MIL"), text.IndexOf("ATTRIBUTE VALUES") - text.IndexOf("LAYER MIL"))
+        Dim revisions As clsECADRevisions = Import(VariantOf("board_mils.asc", {layerBlock, ""}))
+        Dim board As clsBoard = revisions.objECAD.Boards(0)
+        Dim top As Integer = revisions.objECAD.Layers.Length - 1
+
+        Assert.Equal({clsImportError.enumCodes.PADSERR_CODE_LAYERINFONOTPRESENT}, mErrors.Select(Function(e) e.ErrorCode).ToArray())
+        Assert.Equal(top, board.Traces(0).Shape.Extrusions(0).zMinLayer)
+        Assert.Equal(top, board.FilledAreas.First(Function(f) f.Name = "COPPER1").Shape.Extrusions(0).zMinLayer)
+    End Sub
+
+    <Fact>
     Public Sub EachRouteIsWrittenOnceWhenAnEarlierPinPairWasCutAtThermals()
         Dim route As String = "U1.1 U2.1" & vbLf & "960  1000 1 10 0" & vbLf & "2000 1000 2 10 0 STANDARDVIA" & vbLf & "3000 960  2 10 0" & vbLf
         Dim thermalRoute As String = "U1.1 U2.1" & vbLf &
