@@ -37,6 +37,8 @@ Module Program
                 Console.WriteLine("  " & err.ErrorSeverity.ToString() & " " & err.ErrorCode.ToString() & " line " & err.ErrorLine & ": " & err.ErrorString)
             Next
         End If
+        ' The host exports no import that failed: an error record ends the run, warnings alone do not.
+        If errors IsNot Nothing AndAlso errors.Any(Function(e) e.ErrorSeverity = clsImportError.enumSeverity.PADSERR_SEVERITY_ERROR) Then Return 1
 
         ' swapName True on export gives each part type back the name that the import (swapName False)
         ' stored as the body's part number.
