@@ -315,8 +315,8 @@ Partial Public Class clsPADS
                     pad = paddata.AddPadStack()
                     pad.Shape = PadStackData.ShapeEnum.Round
 
-                    If Units = UnitsEnum.Basic Or Units = UnitsEnum.Mils Then
-                        pad.DrillSize = ConvertUnits(hole.Shape.Extrusions(0).LineSegments(0).Diameter, UnitsEnum.Metric, Units)
+                    If clsPADS.HeaderUnits <> UnitsEnum.Metric Then
+                        pad.DrillSize = ConvertUnits(hole.Shape.Extrusions(0).LineSegments(0).Diameter, UnitsEnum.Metric, clsPADS.HeaderUnits)
                     Else
                         pad.DrillSize = hole.Shape.Extrusions(0).LineSegments(0).Diameter
                     End If
@@ -361,12 +361,12 @@ Partial Public Class clsPADS
                             Dim lenX, lenY As Double
                             If comp.Instances(0).OnTop = True Then
                                 p = p.Rotate(New Point(comp.Instances(0).Xpos, comp.Instances(0).Ypos, UnitsEnum.Metric), -comp.Instances(0).Rotation)
-                                lenX = ConvertUnits(p.X, UnitsEnum.Metric, Units) - ConvertUnits(comp.Instances(0).Xpos, UnitsEnum.Metric, Units)
-                                lenY = ConvertUnits(p.Y, UnitsEnum.Metric, Units) - ConvertUnits(comp.Instances(0).Ypos, UnitsEnum.Metric, Units)
+                                lenX = ConvertUnits(p.X, UnitsEnum.Metric, clsPADS.HeaderUnits) - ConvertUnits(comp.Instances(0).Xpos, UnitsEnum.Metric, clsPADS.HeaderUnits)
+                                lenY = ConvertUnits(p.Y, UnitsEnum.Metric, clsPADS.HeaderUnits) - ConvertUnits(comp.Instances(0).Ypos, UnitsEnum.Metric, clsPADS.HeaderUnits)
                             Else
                                 p = p.Rotate(New Point(comp.Instances(0).Xpos, comp.Instances(0).Ypos, UnitsEnum.Metric), comp.Instances(0).Rotation)
-                                lenX = -(ConvertUnits(p.X, UnitsEnum.Metric, Units) - ConvertUnits(comp.Instances(0).Xpos, UnitsEnum.Metric, Units))
-                                lenY = ConvertUnits(p.Y, UnitsEnum.Metric, Units) - ConvertUnits(comp.Instances(0).Ypos, UnitsEnum.Metric, Units)
+                                lenX = -(ConvertUnits(p.X, UnitsEnum.Metric, clsPADS.HeaderUnits) - ConvertUnits(comp.Instances(0).Xpos, UnitsEnum.Metric, clsPADS.HeaderUnits))
+                                lenY = ConvertUnits(p.Y, UnitsEnum.Metric, clsPADS.HeaderUnits) - ConvertUnits(comp.Instances(0).Ypos, UnitsEnum.Metric, clsPADS.HeaderUnits)
                             End If
 
 
@@ -399,7 +399,7 @@ Partial Public Class clsPADS
                             paddata = Me.AddPad()
                             paddata.pinNo = sPin
 
-                            pad = clsPADS.PadStackData.FromUDT(DirectCast(hshX(sPin), clsHole).Shape.Extrusions(0), Units, padsObj)
+                            pad = clsPADS.PadStackData.FromUDT(DirectCast(hshX(sPin), clsHole).Shape.Extrusions(0), clsPADS.HeaderUnits, padsObj)
                             If DirectCast(hshX(sPin), clsHole).Type = clsBaseComponent.ComponentType.VIA Then
                                 pad.IsPlated = True
                             Else

@@ -80,11 +80,14 @@ Public Class ExportTests
         Assert.Equal({"2900,2300", "2500,2100", "2900,2500"}, {arc.X & "," & arc.Y, arc.LowerLeftPt.X & "," & arc.LowerLeftPt.Y, arc.UpperRightPt.X & "," & arc.UpperRightPt.Y})
     End Sub
 
-    <Fact>
-    Public Sub PadsOfATurnedMirroredPartStayPutAfterExportAndImport()
+    <Theory>
+    <InlineData(clsPADS.UnitsEnum.Mils)>
+    <InlineData(clsPADS.UnitsEnum.Inches)>
+    Public Sub PadsAndHolesStayPutAfterExportAndImport(ByVal units As clsPADS.UnitsEnum)
         Dim path As String = IO.Path.GetTempFileName()
-        clsPADS.FromUDT(Import(DataFile("board_mils.asc")), clsPADS.UnitsEnum.Mils, True).ToFile(path)
-        Dim padsAt = Function(board As clsBoard) board.Pads.Select(Function(p) Math.Round(p.Xpos, 3) & "," & Math.Round(p.Ypos, 3)).OrderBy(Function(xy) xy).ToArray()
+        clsPADS.FromUDT(Import(DataFile("board_mils.asc")), units, True).ToFile(path)
+        Dim padsAt = Function(board As clsBoard) board.Pads.Select(Function(p) Math.Round(p.Xpos, 3) & "," & Math.Round(p.Ypos, 3)).Concat(
+            board.Holes.Select(Function(h) Math.Round(h.Xpos, 3) & "," & Math.Round(h.Ypos, 3) & " drill " & Math.Round(h.Shape.Extrusions(0).LineSegments(0).Diameter, 3))).OrderBy(Function(xy) xy).ToArray()
 
         Assert.Equal(padsAt(Import(DataFile("board_mils.asc")).objECAD.Boards(0)), padsAt(Import(path).objECAD.Boards(0)))
     End Sub
