@@ -494,7 +494,8 @@ Namespace cwUDTDEF
         Public Name As String
         Public Identifier As String
         Public ExtrudeType As enmExtrudeType
-        Public ClosedProfile As Boolean
+        ' The library marks only open shapes (traces) and takes every other new extrusion as closed.
+        Public ClosedProfile As Boolean = True
         Public LineWidth As Double
         Public variableLineWidth As Boolean
         Public LineSegments As clsLineSegment()

@@ -45,6 +45,7 @@ Public Class ExportTests
         Assert.True(decal.Pads(0).PadStacks(0).IsPlated)
         Assert.Equal(2, pads.PartDecals(1).Terminals.Length)
         Assert.Equal(clsPADS.PadStackData.ShapeEnum.Square, pads.PartDecals(1).Pads(0).PadStacks(0).Shape)
+        Assert.Equal("CLOSED", decal.Pieces(0).PieceType)
 
         Assert.Equal({"U1 1000,1000 0 False", "U2 3000,1000 90 True"}, pads.Parts.Select(Function(p) p.RefDesignator & " " & p.Origin.X & "," & p.Origin.Y & " " & p.Orientation & " " & p.IsMirrored).ToArray())
         Assert.Equal("2.54mm", pads.AttributeInfo.AttEntries.First(Function(a) a.Number = "U1").Properties("Geometry.Height"))
@@ -58,7 +59,7 @@ Public Class ExportTests
         Assert.Equal("500,2000 1500,2000 1500,2800 500,2800 500,2000", XY(pads.CopperPours(1).Pieces(0).Coords))
 
         Dim keepout As clsPADS.PieceData = pads.Lines.FindByName("KEEPOUT1").Pieces(0)
-        Assert.Equal({"P", "2500,2000 3000,2000 3000,2500 2500,2500 2500,2000"}, {keepout.Restrictions, XY(keepout.Coords)})
+        Assert.Equal({"KPTCLS", "P", "2500,2000 3000,2000 3000,2500 2500,2500 2500,2000"}, {keepout.PieceType, keepout.Restrictions, XY(keepout.Coords)})
         Assert.Equal({"HELLO BOARD", "500", "2500"}, {pads.Text(0).TextString, pads.Text(0).Origin.X.ToString(), pads.Text(0).Origin.Y.ToString()})
     End Sub
 
