@@ -235,6 +235,7 @@ Partial Public Class clsPADS
                                                     Dim ssg As clsLineSegment = objExtr.AddLineSegment(0)
                                                     ssg.segType = clsLineSegment.enumsegType.pointSeg
                                                     ssg.Diameter = diameter
+                                                    hole2.Name = LastDecal
                                                     hole2.Xpos = px
                                                     hole2.Ypos = py
                                                     hole2.HoleType = clsHole.enmHoleType.Drilled

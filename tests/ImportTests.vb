@@ -126,13 +126,19 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub MountingHolePrefixTurnsPartsIntoBoardHoles()
+    Public Sub MountingHolePrefixTurnsPartsIntoBoardHolesThatExport()
         clsOptions.Instance.PADSMountingHolePrefix = "XX;RES"
-        Dim board As clsBoard = Import(DataFile("board_mils.asc")).objECAD.Boards(0)
+        Dim revisions As clsECADRevisions = Import(DataFile("board_mils.asc"))
+        Dim board As clsBoard = revisions.objECAD.Boards(0)
 
         Assert.Equal({"DEC_B"}, board.Components.Select(Function(c) c.Name).ToArray())
         Dim hole As clsHole = board.Holes.Single(Function(h) h.Type = clsBaseComponent.ComponentType.CrossCount)
-        Assert.Equal({25.4, 25.4}, {hole.Xpos, hole.Ypos})
+        Assert.Equal({25.4, 25.4, 0.889}, {hole.Xpos, hole.Ypos, Math.Round(hole.Shape.Extrusions(0).LineSegments(0).Diameter, 3)})
+
+        Dim path As String = IO.Path.GetTempFileName()
+        clsPADS.FromUDT(revisions, clsPADS.UnitsEnum.Mils, True).ToFile(path)
+        hole = Import(path).objECAD.Boards(0).Holes.Single(Function(h) h.Type = clsBaseComponent.ComponentType.CrossCount)
+        Assert.Equal({25.4, 25.4, 0.889}, {hole.Xpos, hole.Ypos, Math.Round(hole.Shape.Extrusions(0).LineSegments(0).Diameter, 3)})
     End Sub
 
     <Fact>
