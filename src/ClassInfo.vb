@@ -91,7 +91,8 @@ Public Class ClassInfo
                 If HasAttribute(pItem, IncludeAttribute) Then ar.Add(pItem)
             ElseIf Not ExcludeAttribute Is Nothing Then
                 If HasAttribute(pItem, ExcludeAttribute) = False Then ar.Add(pItem)
-
+            Else
+                ar.Add(pItem)
             End If
 
 

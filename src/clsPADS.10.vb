@@ -223,13 +223,14 @@ cls:
                                         End If
 
                                         ' An empty trace is removed by shrinking the counts and
-                                        ' arrays of both the board and the layer. This relies on
+                                        ' arrays of both the board and the layer it was added to
+                                        ' (its extrusion's layer, not the new one). This relies on
                                         ' it being the last trace added to each.
                                         If trace.Shape.Extrusions(0).nLineSegments = 0 Then
                                             objECAD.Boards(0).nTraces -= 1
-                                            layers(layerIdx).nTraces -= 1
+                                            layers(ext.zMinLayer).nTraces -= 1
                                             ReDim Preserve objECAD.Boards(0).Traces(objECAD.Boards(0).nTraces - 1)
-                                            ReDim Preserve layers(layerIdx).Traces(layers(layerIdx).nTraces - 1)
+                                            ReDim Preserve layers(ext.zMinLayer).Traces(layers(ext.zMinLayer).nTraces - 1)
                                         End If
                                     End If
 
@@ -366,7 +367,7 @@ cls:
 
                     ' A pin pair line holds 2 to 8 fields, and the first is REF.PIN, so it must
                     ' contain a period.
-                    If subdata.Length >= 2 And subdata.Length <= 8 Then
+                    If subdata IsNot Nothing AndAlso (subdata.Length >= 2 And subdata.Length <= 8) Then
                         Return subdata(0).Contains(".")
                     Else
                         Return False

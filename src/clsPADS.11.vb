@@ -771,7 +771,7 @@ Partial Public Class clsPADS
                 TempData = SplitEntries(TempStr)
             End If
             ' AndAlso skips the property lookup when the line gave no tokens.
-            If UBound(TempData) >= 0 AndAlso GetPropertyByName(TempData(0)) IsNot Nothing Then
+            If TempData IsNot Nothing AndAlso UBound(TempData) >= 0 AndAlso GetPropertyByName(TempData(0)) IsNot Nothing Then
                 Return True
             End If
             Return False

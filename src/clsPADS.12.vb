@@ -509,11 +509,11 @@ Partial Public Class clsPADS
                 Dim ctrPt As Point = Me.GetCentre
                 Dim quadrant = GetQuadrant(ctrPt, ptStart)
                 ' Sine of the start point's angle about the centre. At or beyond ±1 Asin is not
-                ' called and 0 is passed to GetTotalAngle instead. After an exception the function
-                ' returns Double's default, 0.
+                ' called and ±90, the angle Asin gives there, is passed to GetTotalAngle instead.
+                ' After an exception the function returns Double's default, 0.
                 Dim temp As Double = (ptStart.Y - ctrPt.Y) / radius
                 If Math.Abs(temp) >= 1 Then
-                    Return GetTotalAngle(0, quadrant)
+                    Return GetTotalAngle(Math.Sign(temp) * 90, quadrant)
                 Else
                     Dim angle As Double = Math.Asin(temp) / Math.PI * 180
                     angle = GetTotalAngle(angle, quadrant)
@@ -680,16 +680,16 @@ Partial Public Class clsPADS
             Dim dX As Double = Me.Y - otherCoord.Y
             If dY = 0 Then
                 If dX > 0 Then
-                    Return 0
+                    Return ConvertAngularUnits(0, AngularUnitsEnum.Degs, units)
                 Else
-                    Return 180
+                    Return ConvertAngularUnits(180, AngularUnitsEnum.Degs, units)
                 End If
             End If
             If dX = 0 Then
                 If dY > 0 Then
-                    Return 90
+                    Return ConvertAngularUnits(90, AngularUnitsEnum.Degs, units)
                 Else
-                    Return 270
+                    Return ConvertAngularUnits(270, AngularUnitsEnum.Degs, units)
                 End If
             End If
             Dim tanA As Double = Math.Abs(ConvertAngularUnits(Math.Atan(dX / dY), AngularUnitsEnum.Rads, AngularUnitsEnum.Degs))
@@ -903,7 +903,7 @@ Partial Public Class clsPADS
                 If Math.Abs(angle - 270) <= tolerance Then Return QuadrantEnum.BottomLeft
             End If
             If Quadrant = QuadrantEnum.BottomLeft Then
-                If Math.Abs(angle - 270) <= tolerance Then Return QuadrantEnum.BottomLeft
+                If Math.Abs(angle - 270) <= tolerance Then Return QuadrantEnum.BottomRight
                 If Math.Abs(angle - 360) <= tolerance Then Return QuadrantEnum.TopLeft
             End If
 

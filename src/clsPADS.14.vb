@@ -72,11 +72,11 @@ Partial Public Class clsPADS
                     End If
                 Next
                 ' Two circle points on one horizontal line give no Y range. The X span is then
-                ' taken as the diameter, and Y runs from minus to plus half of it around 0.
-                ' Example: X from 10 to 30 gives Y from -10 to 10.
+                ' taken as the diameter, and Y runs from minus to plus half of it around that line.
+                ' Example: X from 10 to 30 at Y 5 gives Y from -5 to 15.
                 If PieceType = "CIRCLE" AndAlso maxY = minY Then
-                    maxY = Math.Abs((maxX - minX) / 2)
-                    minY = -maxY
+                    maxY += Math.Abs((maxX - minX) / 2)
+                    minY -= Math.Abs((maxX - minX) / 2)
                 End If
                 topLeft = New CoOrdinateData(minX, maxY, Units)
                 topRight = New CoOrdinateData(maxX, maxY, Units)
@@ -601,7 +601,7 @@ Partial Public Class clsPADS
                 If IsNumericRegional(arg9) Then Me.nDim = arg9
                 If arg10 <> "" Then
                     If arg10.ToUpper = ".REUSE." Then
-                        Me.ReuseInstance = arg11
+                        If IsNumericRegional(arg11) Then Me.ReuseInstance = arg11
                     End If
                 End If
             Else

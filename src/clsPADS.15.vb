@@ -118,7 +118,7 @@ Partial Public Class clsPADS
             End If
             ' An item line needs at least five fields, and the second must be one of the line
             ' types of LineDataTypeEnum, matched case-insensitively.
-            If Entries.Length >= 5 AndAlso Entries(1) <> "" AndAlso ((Entries(1).ToUpper = "LINES") Or (Entries(1).ToUpper = "BOARD") Or (Entries(1).ToUpper = "COPPER") Or (Entries(1).ToUpper = "COPCUT") Or (Entries(1).ToUpper = "KEEPOUT")) Then
+            If Entries IsNot Nothing AndAlso Entries.Length >= 5 AndAlso Entries(1) <> "" AndAlso ((Entries(1).ToUpper = "LINES") Or (Entries(1).ToUpper = "BOARD") Or (Entries(1).ToUpper = "COPPER") Or (Entries(1).ToUpper = "COPCUT") Or (Entries(1).ToUpper = "KEEPOUT")) Then
                 Return True
             Else
                 Return False
@@ -234,7 +234,7 @@ Partial Public Class clsPADS
             End If
             ' A via item line has three to five fields: name, drill size, stack line count and an
             ' optional start and end level.
-            If Entries.Length >= 3 And Entries.Length <= 5 Then
+            If Entries IsNot Nothing AndAlso (Entries.Length >= 3 And Entries.Length <= 5) Then
                 Return True
             Else
                 Return False
@@ -396,8 +396,8 @@ Partial Public Class clsPADS
             Me.Name = name
             Me.DrillSize = ConvertToDouble(drill)
             Me.NoStacklines = stacklines
-            If IsNumeric(Me.DrillStartLevel) Then Me.DrillStartLevel = drillStart
-            If IsNumeric(Me.DrillEndLevel) Then Me.DrillEndLevel = drillEnd
+            If IsNumeric(drillStart) Then Me.DrillStartLevel = drillStart
+            If IsNumeric(drillEnd) Then Me.DrillEndLevel = drillEnd
         End Sub
 
         Public Sub New()

@@ -712,7 +712,8 @@ Partial Public Class clsPADS
     ''' <summary>
     ''' Joins each extrusion to the next with a straight segment from its end to the nearest
     ''' endpoint among the next extrusion's segments. Every extrusion needs at least one
-    ''' segment. Afterwards geo holds a single extrusion, the last one the loop visited.
+    ''' segment. Afterwards geo holds a single extrusion, the first, followed by the segments of
+    ''' the others in order, each with its bridge.
     ''' </summary>
     Public Shared Function ConnectAllLinesSegments(ByVal geo As cwUDTDEF.clsBaseGeometry) As Integer
         Dim connectedPoints As New ArrayList
@@ -725,7 +726,7 @@ Partial Public Class clsPADS
             segment = extrusion.LineSegments(0)
             lastSegment = extrusion.LineSegments(extrusion.LineSegments.Length - 1)
             If i = 0 Then startPt = New clsPADS.Point(segment.x1, segment.y1, clsPADS.UnitsEnum.Metric)
-            endPt = New clsPADS.Point(lastSegment.x1, lastSegment.y1, clsPADS.UnitsEnum.Metric)
+            endPt = New clsPADS.Point(lastSegment.x2, lastSegment.y2, clsPADS.UnitsEnum.Metric)
             If i < geo.Extrusions.Length - 1 Then
                 availablePoints.Clear()
                 segments = geo.Extrusions(i + 1).LineSegments
@@ -760,8 +761,11 @@ Partial Public Class clsPADS
             End If
         Next
 
-        For Each segment In segments
-            extrusion.AddExistingLineSegment(segment)
+        extrusion = geo.Extrusions(0)
+        For i As Integer = 1 To geo.Extrusions.Length - 1
+            For Each segment In geo.Extrusions(i).LineSegments
+                extrusion.AddExistingLineSegment(segment)
+            Next
         Next
         geo.Extrusions = Nothing
         geo.nExtrusions = 0
@@ -807,7 +811,7 @@ Partial Public Class clsPADS
                     ' Any line that contains *REMARK*, in any letter case, is dropped along
                     ' with blank lines.
                     If pStr.ToUpper.Contains(RemarkHeader) Then pStr = ""
-                    pStr.Trim()
+                    pStr = pStr.Trim()
                 End If
             Loop
             If pStr <> "" Then cachedStream.Add(pStr)

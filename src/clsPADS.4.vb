@@ -132,7 +132,7 @@ Partial Public Class clsPADS
         Else
             For Each curPartTypeItem As PartTypeItem In PartTypes
 
-                For Each curPartListItem As PartsList In Parts
+                For Each curPartListItem As PartsList In If(Parts, New PartsList() {})
 
                     If Not (curPartTypeItem.PartTypeName = "") And Not (curPartListItem.PartTypeName = "") Then
                         ' A part's type name may carry an alternate decal suffix after "@", e.g.
@@ -146,9 +146,8 @@ Partial Public Class clsPADS
                             If curPartListStrArr.Length > 1 Then
                                 If curPartTypeItem.AlternateDecalName <> "" Then
                                     ' Suffixes build up a ":"-separated list. A suffix is skipped
-                                    ' when the existing text already contains it anywhere, not
-                                    ' only as a whole entry.
-                                    If Not curPartTypeItem.AlternateDecalName.Contains(curPartListStrArr(curPartListStrArr.Length - 1)) Then
+                                    ' when it is already a whole entry of that list.
+                                    If Not curPartTypeItem.AlternateDecalName.Split(":"c).Contains(curPartListStrArr(curPartListStrArr.Length - 1)) Then
                                         curPartTypeItem.AlternateDecalName += ":" + curPartListStrArr(curPartListStrArr.Length - 1)
                                     End If
                                 Else
@@ -159,7 +158,7 @@ Partial Public Class clsPADS
                     End If
                 Next
                 'Add decals to part
-                For Each curPartDecalItem As PartDecalItem In PartDecals
+                For Each curPartDecalItem As PartDecalItem In If(PartDecals, New PartDecalItem() {})
                     If Not (curPartTypeItem.DecalName = "") And Not (curPartDecalItem.Name = "") Then
                         'Check all decals associated with the part type
                         curDecalRef = curPartTypeItem.DecalName
@@ -483,7 +482,7 @@ Partial Public Class clsPADS
             Else
                 HeaderUnits = UnitsEnum.Basic
             End If
-            If LayerInfo IsNot Nothing Then
+            If LayerInfo IsNot Nothing AndAlso SystemParams IsNot Nothing Then
                 ' Refreshes MaximumLayer from the layer data so the PCB section written here
                 ' agrees with the LAYER section written later.
                 SystemParams.MaximumLayer = LayerInfo.GetMaximumRoutingLayerNo
@@ -502,9 +501,10 @@ Partial Public Class clsPADS
             SectionToStream(AttributeInfo, ioStr, True)
             ioStr.WriteLine("*END* OF ASCII OUTPUT FILE")
         Catch ex As Exception
-            ' Any failure is only shown in a message box. The method always returns True, and the
-            ' writer is closed in Finally either way.
+            ' Any failure is shown in a message box and returns False. The writer is closed in
+            ' Finally either way.
             MsgBox(ex.ToString)
+            Return False
         Finally
             If Not (ioStr Is Nothing) Then
                 ioStr.Flush()

@@ -965,7 +965,7 @@ Partial Public Class clsPADS
                 '  For each property of the Class
                 For Each key As String In Me.Properties.Keys
                     '  Print name and value
-                    IOStr.WriteLine(key + " " + Me.Properties(key).ToString())
+                    IOStr.WriteLine(key & " " & Me.Properties(key))
                 Next
             End If
 

@@ -349,24 +349,22 @@ Partial Public Class clsPADS
                 Me.Type = "POUROUT"
             End If
             Dim Line As String = Me.Name & " " & Me.Type & " " & New Point(X, Y).ToString & " " & NoPieces.ToString & " " & Me.Flags.ToString
-            ' Trailing fields are written only when an owner name is present. Signal, hatch grid,
-            ' hatch radius and priority are each left out when empty or zero. New(IOStr) tells
-            ' them apart by field count alone, so changes here must keep to that rule: 9 fields
-            ' means priority, 10 or more means hatch grid and radius, and 11 adds priority.
+            ' Trailing fields are written only when an owner name is present, and the fields after
+            ' the signal only when a signal is present. Hatch grid and radius go together, left out
+            ' when both are zero; priority is left out when zero. New(IOStr) tells them apart by
+            ' field count alone, so changes here must keep to that rule: 9 fields means priority,
+            ' 10 or more means hatch grid and radius, and 11 adds priority.
             If Not Me.OwnerName = "" Then
                 Line &= " " & Me.OwnerName
                 If Not Me.SignalName = "" Then
                     Line &= " " & Me.SignalName
-                End If
-                If Not (Me.HatchGrid = 0) Then
-                    Line &= " " & Me.HatchGrid.ToString
-                End If
-                If Not (Me.HatchRad = 0) Then
-                    Line &= " " & Me.HatchRad.ToString
-                End If
+                    If Not (Me.HatchGrid = 0 And Me.HatchRad = 0) Then
+                        Line &= " " & Me.HatchGrid.ToString & " " & Me.HatchRad.ToString
+                    End If
 
-                If Not (Me.Priority = 0) Then
-                    Line &= " " & Me.Priority.ToString
+                    If Not (Me.Priority = 0) Then
+                        Line &= " " & Me.Priority.ToString
+                    End If
                 End If
             End If
             IOStr.WriteLine(Line)
@@ -428,9 +426,10 @@ Partial Public Class clsPADS
                 End If
             End If
             ' An optional .REUSE. line after the header gives the reuse instance name and, when
-            ' present, its signal.
+            ' present, its signal. It is consumed, so the pieces start after it.
             PieceData = SplitEntries(ReadLineFromStream(IOStr, True))
             If PieceData(0) = ".REUSE." Then
+                ReadLineFromStream(IOStr, False)
                 ReuseInstanceName = PieceData(1)
                 If PieceData.Length > 2 Then
                     ReuseSignalName = PieceData(2)
@@ -465,7 +464,7 @@ Partial Public Class clsPADS
 
             ' Needs at least five fields and a second field matching one of the five pour types,
             ' ignoring case.
-            If SplitLine.Length >= 5 Then
+            If SplitLine IsNot Nothing AndAlso SplitLine.Length >= 5 Then
                 If SplitLine(1) = "" Then
                     Return False
                 Else
@@ -637,7 +636,7 @@ Partial Public Class clsPADS
             If Not EndOfStream(IOStr) Then
                 SplitLine = SplitEntries(ReadLineFromStream(IOStr, True))
             End If
-            If SplitLine.Length >= 2 Then
+            If SplitLine IsNot Nothing AndAlso SplitLine.Length >= 2 Then
                 If SplitLine(0).ToUpper.StartsWith("PAD") Then
                     Return True
                 Else

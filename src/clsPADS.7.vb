@@ -160,10 +160,10 @@ Partial Public Class clsPADS
             Else
                 width = dia
             End If
-            ' For example, OvalFinger with Size 20 and FingerLength 60 gives width 50. That makes
-            ' straight edges from x = -25 to 25 at y = ±10, with 20-diameter arcs replacing the
-            ' vertical ends.
-            If Me.Shape = ShapeEnum.OvalFinger Then width -= dia / 2
+            ' For example, OvalFinger with Size 20 and FingerLength 60 gives width 40. That makes
+            ' straight edges from x = -20 to 20 at y = ±10, with 20-diameter arcs replacing the
+            ' vertical ends, so the pad is 60 long.
+            If Me.Shape = ShapeEnum.OvalFinger Then width -= dia
 
             If dia Then
                 ' The four edges run counterclockwise from the bottom-left corner: bottom, right,
@@ -532,7 +532,7 @@ checkDrillSize:
 
             If Not EndOfStream(IOStr) Then checkEntries = SplitEntries(ReadLineFromStream(IOStr, True))
 
-            If checkEntries.Length < 3 Then
+            If checkEntries Is Nothing OrElse checkEntries.Length < 3 Then
                 Return False
             End If
 
@@ -640,7 +640,7 @@ checkDrillSize:
 
             ' A pin line has at least four tokens and starts with T, with the T attached directly
             ' to the x value.
-            If checkEntries.Length >= 4 AndAlso checkEntries(0).ToUpper.StartsWith("T") Then
+            If checkEntries IsNot Nothing AndAlso checkEntries.Length >= 4 AndAlso checkEntries(0).ToUpper.StartsWith("T") Then
             Else
                 Return False
             End If
@@ -708,7 +708,7 @@ checkDrillSize:
                     ' ReDim Preserve fixes the array at five entries. A missing pin number becomes
                     ' empty, and tokens beyond the fifth are dropped.
                     ReDim Preserve Entries(4)
-                    Entries(4) = ""
+                    If Entries(4) Is Nothing Then Entries(4) = ""
                 End If
 
                 returnValue = New PinData(Entries(0), Entries(1), Entries(2), Entries(3), Entries(4))
@@ -949,7 +949,7 @@ checkDrillSize:
 
 
             ' A label line needs at least ten tokens. The right-reading field may be absent.
-            If checkEntries.Length >= 10 Then
+            If checkEntries IsNot Nothing AndAlso checkEntries.Length >= 10 Then
             Else
                 Return False
             End If

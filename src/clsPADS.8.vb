@@ -437,22 +437,23 @@ Partial Public Class clsPADS
                     itms(8) = ""
                 End If
                 ptype = New PartTypeItem(itms(0), itms(1), itms(2), itms(3), itms(4), itms(5), itms(6), itms(7))
-                ' Gates are stored in read order from index 0. NoGates keeps the count taken
-                ' from the header line.
+                ' Gates and signals are stored in read order from index 0. NoGates and
+                ' NoSignals keep the counts taken from the header line.
                 Do While (New GateData).CheckData(IOStr)
                     ReDim Preserve ptype.Gates(idx)
                     ptype.Gates(idx) = CType(New GateData().FromStream(IOStr), GateData)
                     idx += 1
                 Loop
+                idx = 0
                 Do While (New SignalData).CheckData(IOStr)
-                    ReDim Preserve ptype.Signals(ptype.NoSignals)
-                    ptype.Signals(ptype.NoSignals) = CType(New SignalData().FromStream(IOStr), SignalData)
-                    ptype.NoSignals += 1
+                    ReDim Preserve ptype.Signals(idx)
+                    ptype.Signals(idx) = CType(New SignalData().FromStream(IOStr), SignalData)
+                    idx += 1
                 Loop
 
-                ' Pin numbers are read only if the header declared some and the next entry is
-                ' not another part type header.
-                If ptype.NoPinNos > 0 And CheckData(IOStr) = False Then
+                ' Pin numbers are read only if the header declared some. A line of seven to nine
+                ' pin numbers looks like a part type header, so CheckData does not decide here.
+                If ptype.NoPinNos > 0 Then
                     Dim pins As New List(Of String)
 
                     ' Pin numbers may span several lines. Reading stops at the declared count
@@ -559,7 +560,7 @@ Partial Public Class clsPADS
                 itms = SplitEntries(firstline)
             End If
             ' A part type header is recognised by having 7 to 9 space-separated fields.
-            If itms.Length >= 7 And itms.Length < 10 Then
+            If itms IsNot Nothing AndAlso (itms.Length >= 7 And itms.Length < 10) Then
                 CheckData = True
             Else
                 CheckData = False
@@ -779,7 +780,7 @@ Partial Public Class clsPADS
             End If
 
             ' A placed part line is recognised by having 8 to 12 fields.
-            If itms.Length >= 8 And itms.Length <= 12 Then
+            If itms IsNot Nothing AndAlso (itms.Length >= 8 And itms.Length <= 12) Then
                 CheckData = True
             Else
                 CheckData = False

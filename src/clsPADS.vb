@@ -611,7 +611,7 @@ Partial Public Class clsPADS
                 If dDeltaY > 0.0 Then
                     'Quadrant Two
                 Else
-                    dAbsAngle = dAbsAngle - 360.0
+                    dAbsAngle = 360.0 + dAbsAngle
                 End If
             End If
 
@@ -813,7 +813,7 @@ Partial Public Class clsPADS
 
         If Quadrant = CoOrdinateData.QuadrantEnum.BottomLeft Then
             If Math.Abs(angle - 270) <= tolerance Then
-                Return (CoOrdinateData.QuadrantEnum.BottomLeft)
+                Return (CoOrdinateData.QuadrantEnum.BottomRight)
 
             ElseIf Math.Abs(angle - 360) <= tolerance Then
                 Return (CoOrdinateData.QuadrantEnum.TopLeft)
@@ -876,10 +876,12 @@ Partial Public Class clsPADS
         ' A zero sweep returns Nothing rather than an empty array, so callers must test for
         ' Nothing.
         If includeAngle = 0 Then Return Nothing
-        ' The radius is measured in the caller's units and converted to millimetres. The angle
-        ' maths below works in millimetres, and the points are converted back to Units at the end.
+        ' The radius is measured in the caller's units and converted to millimetres, as are the
+        ' start and centre points. The angle maths below works in millimetres, and the points are
+        ' converted back to Units at the end.
         mRadius = ConvertUnits(startPt.GetDistance(centrePt) * 2.0 / 2, Units, clsPADS.UnitsEnum.Metric)
         startPt = startPt.ConvertUnits(UnitsEnum.Metric)
+        centrePt = centrePt.ConvertUnits(UnitsEnum.Metric)
 
         curQuad = GetQuadrant(centrePt, startPt)
 

@@ -190,10 +190,10 @@ Partial Public Class clsPADS
             If board.Pads IsNot Nothing Then
                 For Each pPad As clsPad In board.Pads
                     If alShapes.Contains(pPad.Shape) = False Then
-                        alShapes.Add(pPad.Shape)
                         If pPad.AssPinID <> "" Then
                             strPartnumber = pPad.AssPinID.Split(":".ToCharArray)(0)
                             If Me.Name = strPartnumber Then
+                                alShapes.Add(pPad.Shape)
                                 ReDim Preserve pads(lCntr)
                                 pads(lCntr) = pPad
 

@@ -28,7 +28,7 @@ Partial Public Class clsPADS
                     ''' <summary>
                     ''' Writes the segment as one line in the field order the constructor reads: X Y
                     ''' layer width flags, then the arc direction and via name only when they are
-                    ''' set.
+                    ''' set, then the remaining tokens read into OtherInfo (teardrop, thermal).
                     ''' </summary>
                     Public Overloads Sub ToStream(ByVal IOStr As IO.StreamWriter)
                         Dim TempStr As String
@@ -53,6 +53,10 @@ Partial Public Class clsPADS
 
                         If Vianame <> "" Then
                             TempStr = TempStr & " " & Vianame
+                        End If
+
+                        If OtherInfo IsNot Nothing Then
+                            TempStr = TempStr & " " & String.Join(" ", OtherInfo)
                         End If
 
                         IOStr.WriteLine(TempStr)
@@ -167,7 +171,7 @@ Partial Public Class clsPADS
                         If EndOfStream(IOStr) = False Then
                             TempData = SplitEntries(ReadLineFromStream(IOStr, True))
                         End If
-                        If UBound(TempData) >= 4 Then
+                        If TempData IsNot Nothing AndAlso UBound(TempData) >= 4 Then
                             Return IsNumericRegional(TempData(0)) And IsNumericRegional(TempData(1)) And _
                                 IsNumericRegional(TempData(2)) And IsNumericRegional(TempData(3)) And _
                                 IsNumericRegional(TempData(4))
@@ -277,19 +281,19 @@ Partial Public Class clsPADS
                                 topSeg.x1 = centreX + xShift
                                 topSeg.y1 = centreY
                                 topSeg.x2 = centreX + tearLength + xShift
-                                ' The far end is thickness wide and centred on y = 0, not on
-                                ' centreY.
-                                topSeg.y2 = thickness / 2
+                                ' The far end is thickness wide and centred on the pad centre,
+                                ' centreY - tearWidth / 2.
+                                topSeg.y2 = centreY - tearWidth / 2 + thickness / 2
                                 topSeg.segType = clsLineSegment.enumsegType.Line
                                 Dim endSeg As clsLineSegment = newExtrude.AddLineSegment(0.0#)
                                 endSeg.x1 = centreX + tearLength + xShift
-                                endSeg.y1 = thickness / 2
+                                endSeg.y1 = centreY - tearWidth / 2 + thickness / 2
                                 endSeg.x2 = centreX + tearLength + xShift
-                                endSeg.y2 = -(thickness / 2)
+                                endSeg.y2 = centreY - tearWidth / 2 - thickness / 2
                                 endSeg.segType = clsLineSegment.enumsegType.Line
                                 Dim bottomSeg As clsLineSegment = newExtrude.AddLineSegment(0.0#)
                                 bottomSeg.x1 = centreX + tearLength + xShift
-                                bottomSeg.y1 = -(thickness / 2)
+                                bottomSeg.y1 = centreY - tearWidth / 2 - thickness / 2
                                 bottomSeg.x2 = centreX + xShift
                                 bottomSeg.y2 = centreY - tearWidth
                                 bottomSeg.segType = clsLineSegment.enumsegType.Line
@@ -423,7 +427,7 @@ Partial Public Class clsPADS
                                                     PositionFlag2 = entry
                                                     field = 1
                                                 ElseIf PositionFlag2 <> "" Then
-                                                    Double.TryParse(entry, WidthRatio2)
+                                                    AdjustableFlag2 = entry
                                                 Else
                                                     AdjustableFlag = entry
                                                 End If

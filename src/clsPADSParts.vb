@@ -36,6 +36,7 @@ Partial Public Class clsPADS
         If Not PartTypes Is Nothing Then
             For Each partType As clsPADS.PartTypeItem In PartTypes
                 objExtrusion = Nothing
+                partDecal = Nothing
                 ThisPartHasExtrusion = False
                 ' A zero height is reported at message level only; the part is still converted
                 ' with a zero-height body.
@@ -47,6 +48,7 @@ Partial Public Class clsPADS
 
                 If Not partType.IsMountHole(cwOPTDEF.clsOptions.Instance.PADSMountingHolePrefix) Then
                     LastDecal = ""
+                    decals = New String() {}
                     If partType.DecalName <> "" Then
                         decals = partType.DecalName.Split(":".ToCharArray)
                     End If

@@ -46,7 +46,7 @@ Partial Public Class clsPADS
                     End If
                 Next
 
-                If keepout.Shape Is Nothing = False AndAlso keepout.Shape.Extrusions Is Nothing = False Then
+                If keepout.Shape Is Nothing = False AndAlso keepout.Shape.Extrusions Is Nothing = False AndAlso keepout.Shape.Extrusions.Length > 0 AndAlso keepout.Shape.Extrusions(0).LineSegments Is Nothing = False Then
 
                     For Each lineSeg As cwUDTDEF.clsLineSegment In keepout.Shape.Extrusions(0).LineSegments
                         Dim minPoints() As Point
@@ -77,6 +77,7 @@ Partial Public Class clsPADS
                                         If currMin.Y > arcPoint.Y Or first = True Then
                                             currMin.Y = arcPoint.Y
                                         End If
+                                        first = False
                                     Next
                                 End If
                         End Select
@@ -97,9 +98,10 @@ Partial Public Class clsPADS
                         minPoint.Y = currMin.Y + instanceMinPoint.Y
                     End If
                 End If
-                ' Reset per keepout so the next shape seeds currMin again and the next instance
-                ' set starts fresh.
+                ' Reset per keepout so the next shape seeds currMin again, a keepout without a
+                ' shape adds no offset, and the next instance set starts fresh.
                 first = True
+                currMin = New Point
                 instanceMinPoint = Nothing
             End If
         Next
@@ -164,7 +166,7 @@ Partial Public Class clsPADS
                     Next
 
                     If comp.Shape Is Nothing = False AndAlso comp.Shape.Extrusions Is Nothing = False Then
-                        ' Unlike keepouts, components with no extrusions or no segments are
+                        ' As for keepouts, components with no extrusions or no segments are
                         ' skipped here.
                         If comp.Shape.Extrusions.Length > 0 AndAlso comp.Shape.Extrusions(0).LineSegments Is Nothing = False Then
                             For Each lineSeg As cwUDTDEF.clsLineSegment In comp.Shape.Extrusions(0).LineSegments
@@ -189,6 +191,7 @@ Partial Public Class clsPADS
                                                 If currMin.Y > arcPoint.Y Or first = True Then
                                                     currMin.Y = arcPoint.Y
                                                 End If
+                                                first = False
                                             Next
                                         End If
                                 End Select
@@ -282,6 +285,7 @@ Partial Public Class clsPADS
                                 If maxPoint.Y < arcPoint.Y Or first = True Then
                                     maxPoint.Y = arcPoint.Y
                                 End If
+                                first = False
                             Next
                         End If
                     ' A layout segment hands the whole calculation to the board envelope and

@@ -574,7 +574,7 @@ Partial Public Class clsPADS
                 Return arr
             End Get
             Set(ByVal Value As Layer())
-                mLayers = Value
+                ChildInstances = Value
             End Set
         End Property
 
@@ -825,13 +825,18 @@ Partial Public Class clsPADS
             If layers IsNot Nothing Then
                 ' "\" divides as Integer: 5 entries give bound 2, which is three slots, and 4 give
                 ' bound 1, two slots.
+                Me.Units = units
                 ReDim ChildInstances((layers.Length - 1) \ 2)
                 mUDTIndexToPADSLayerNo = New Hashtable(ChildInstances.Length)
                 For i As Int32 = layers.Length - 1 To 0 Step -2
                     layerIntCnt += 1
                     curLayer = layers(i)
-                    ' Both map entries use the running count taken before the override below. The
-                    ' layer built afterwards may therefore get a different number.
+                    ' A non-zero number on the copper layer replaces the running count, and
+                    ' counting continues from that value for the next pair. Both map entries and
+                    ' the layer built below use that number.
+                    If curLayer.number <> 0 Then
+                        layerIntCnt = curLayer.number
+                    End If
                     mUDTIndexToPADSLayerNo.Add(i, layerIntCnt)
                     If i > 0 Then
                         nextLayer = layers(i - 1)
@@ -839,11 +844,6 @@ Partial Public Class clsPADS
                     Else
 
                         nextLayer = Nothing
-                    End If
-                    ' A non-zero number on the copper layer replaces the running count, and
-                    ' counting continues from that value for the next pair.
-                    If curLayer.number <> 0 Then
-                        layerIntCnt = curLayer.number
                     End If
 
                     ChildInstances(itemsCnt) = Layer.CreateLayer(nextLayer, curLayer, layerIntCnt, (i = layers.Length - 1), (i = 0), units)
