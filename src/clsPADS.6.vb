@@ -426,10 +426,9 @@ Partial Public Class clsPADS
                 End If
             End If
             ' An optional .REUSE. line after the header gives the reuse instance name and, when
-            ' present, its signal. It is consumed, so the pieces start after it.
+            ' present, its signal.
             PieceData = SplitEntries(ReadLineFromStream(IOStr, True))
             If PieceData(0) = ".REUSE." Then
-                ReadLineFromStream(IOStr, False)
                 ReuseInstanceName = PieceData(1)
                 If PieceData.Length > 2 Then
                     ReuseSignalName = PieceData(2)

@@ -122,6 +122,11 @@ Public Class ExportTests
         Assert.Equal(4, pads.LayerInfo.Layers.Length)
         Assert.Equal(4, pads.SystemParams.MaximumLayer)
         Assert.Equal({0.2, 0.2, 0.2, 0.2}, pads.LayerInfo.Layers.Select(Function(l) l.LayerThickness).ToArray())
+        Assert.Equal(clsPADS.UnitsEnum.Metric, pads.LayerInfo.Units)
+
+        revisions.objECAD.Layers(5).number = 5
+        Dim layerData As New clsPADS.LayerData(revisions.objECAD.Layers, clsPADS.UnitsEnum.Metric)
+        Assert.Equal(layerData.Layers.Select(Function(l) l.Number).ToArray(), {7, 5, 3, 1}.Select(Function(i) layerData.GetLayerNoFromUDTIndex(i)).ToArray())
     End Sub
 
     <Fact>
@@ -139,5 +144,30 @@ Public Class ExportTests
         Assert.True(onArc.Length > 10)
         Assert.All(onArc, Sub(c) Assert.Equal(200.0, Math.Sqrt((c.X - 3800) ^ 2 + (c.Y - 2800) ^ 2), 0))
         Assert.All(outline, Sub(c) Assert.Equal(0.0, c.IncludeAngle))
+    End Sub
+    <Fact>
+    Public Sub ArcsStartingAtTheTopOfTheirCircleSetTheStartAngleAndTheOrigin()
+        Dim boardLines As String = "CLOSED 5   10 0" & vbLf & "0    0" & vbLf & "4000 0" & vbLf & "4000 3000" & vbLf & "0    3000" & vbLf & "0    0" & vbLf
+        Dim arcBoard As String = "CLOSED 6   10 0" & vbLf & "0 0" & vbLf & "0 3000" & vbLf & "3800 3000 900 -900 3600 2600 4000 3000" & vbLf & "4000 2800" & vbLf & "4000 0" & vbLf & "0 0" & vbLf
+        Dim decalLines As String = "CLOSED 5 10 26" & vbLf & "-100 -60" & vbLf & "100 -60" & vbLf & "100 60" & vbLf & "-100 60" & vbLf & "-100 -60" & vbLf & "T-40 0 -40 0 1"
+        Dim arcDecal As String = "CLOSED 5 10 26" & vbLf & "-100 60 900 -1800 -160 -60 -40 60" & vbLf & "-100 -60" & vbLf & "100 -60" & vbLf & "100 60" & vbLf & "-100 60" & vbLf & "T-40 0 -40 0 1"
+        Dim revisions As clsECADRevisions = Import(VariantOf("board_mils.asc", {boardLines, arcBoard, decalLines, arcDecal}))
+        revisions.objECAD.Boards(0).Components(0).Instances(0).Xpos = 0
+
+        Dim pads As clsPADS = ExportAndRead(revisions, clsPADS.UnitsEnum.Mils, True)
+
+        Assert.Equal(900.0, pads.Lines.FindByName("BOARD0").Pieces(0).Coords.Single(Function(c) c.IncludeAngle <> 0).StartAngle)
+        Assert.Equal(1968.5 + 160, pads.SystemParams.Origin.X, 2)
+    End Sub
+
+    <Fact>
+    Public Sub DecalPadsAreFoundWhenAnotherPartsPadSharesTheirShape()
+        Dim revisions As clsECADRevisions = Import(DataFile("board_mils.asc"))
+        With revisions.objECAD.Boards(0)
+            .Pads(2).Shape = .Pads(0).Shape
+            .Pads(3).Shape = .Pads(0).Shape
+        End With
+
+        Assert.NotNull(ExportAndRead(revisions, clsPADS.UnitsEnum.Mils, True).PartDecals(1).Pads)
     End Sub
 End Class

@@ -203,4 +203,36 @@ Public Class ImportTests
         clsOptions.Instance.PADSEncoding = 1
         Assert.Equal("基板", Import(japanese).objECAD.Boards(0).Notes(0).Text)
     End Sub
+    <Fact>
+    Public Sub AnEmptyTraceLeftAtALayerChangeIsTakenOffItsOwnLayer()
+        Dim revisions As clsECADRevisions = Import(VariantOf("board_mils.asc", {"2000 1000 2 10 0 STANDARDVIA", "0 0 2 10 0 STANDARDVIA"}))
+        Dim layers As clsLayer() = revisions.objECAD.Layers
+
+        Assert.Equal(1, revisions.objECAD.Boards(0).nTraces)
+        Assert.Equal({1, 0}, {layers(0).nTraces, layers(2).nTraces})
+    End Sub
+
+    <Fact>
+    Public Sub AnOvalFingerPadIsAsLongAsItsFingerLength()
+        Dim board As clsBoard = Import(VariantOf("board_mils.asc", {"-2 50 S 0", "-2 20 OF 0 60 0"})).objECAD.Boards(0)
+        Dim straight As clsLineSegment = board.Pads(2).Shape.Extrusions(0).LineSegments(0)
+
+        Assert.Equal(1.016, Math.Round(Math.Sqrt((straight.x2 - straight.x1) ^ 2 + (straight.y2 - straight.y1) ^ 2), 6))
+    End Sub
+
+    <Fact>
+    Public Sub APartTypeWithoutDecalsGetsNoPadsOfTheDecalBeforeIt()
+        Dim board As clsBoard = Import(VariantOf("board_mils.asc", {"CAP_B DEC_B UND", "CAP_B NODECAL UND"})).objECAD.Boards(0)
+
+        Assert.Equal(2, board.nPads)
+        Assert.Null(board.Components.Single(Function(c) c.Name = "NODECAL").Shape.Extrusions)
+    End Sub
+
+    <Fact>
+    Public Sub ABoardOutlineStartingWithAnArcKeepsThePartsInsideTheArc()
+        Dim outline As String = "CLOSED 5   10 0" & vbLf & "0    0" & vbLf & "4000 0" & vbLf & "4000 3000" & vbLf & "0    3000" & vbLf & "0    0" & vbLf
+        Dim arcOutline As String = "CLOSED 5   10 0" & vbLf & "2000 0 2700 1800 500 0 3500 3000" & vbLf & "2000 3000" & vbLf & "0    3000" & vbLf & "0    0" & vbLf & "2000 0" & vbLf
+
+        Assert.Equal(4, Import(VariantOf("board_mils.asc", {outline, arcOutline})).objECAD.Boards(0).nPads)
+    End Sub
 End Class

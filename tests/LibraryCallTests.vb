@@ -28,6 +28,37 @@ Public Class LibraryCallTests
     End Sub
 
     <Fact>
+    Public Sub ToFileWritesBackPartTypeSignalsAndPinsPourFieldsAndRouteTokens()
+        Dim path As String = VariantOf("board_mils.asc", {"RES_A DEC_A UND 0 0 0 0 0", "RES_A DEC_A UND 0 1 7 0 0" & vbLf & "SIGPIN 1 10 GND" & vbLf & "1 2 3 4 5 6 7",
+                                                          "0 STANDARDVIA", "0 STANDARDVIA TEARDROP P 60 150 R"})
+        Dim pads As clsPADS = clsPADS.ReadFromFile(path)
+        pads.CopperPours(0).HatchGrid = 10
+        pads.CopperPours(0).Priority = 3
+        Dim written As String = IO.Path.GetTempFileName()
+        pads.ToFile(written)
+        pads = clsPADS.ReadFromFile(written)
+
+        Assert.Equal({"RES_A", "CAP_B"}, pads.PartTypes.Select(Function(t) t.PartTypeName).ToArray())
+        Assert.Equal({"1", "GND"}, {pads.PartTypes(0).Signals.Single().PinNo, pads.PartTypes(0).Signals(0).SignalName})
+        Assert.Equal("1 2 3 4 5 6 7", String.Join(" ", pads.PartTypes(0).PinNos))
+        Assert.Equal({10.0, 0.0, 3.0}, {pads.CopperPours(0).HatchGrid, pads.CopperPours(0).HatchRad, pads.CopperPours(0).Priority})
+        Assert.Equal({"TEARDROP", "P", "60", "150", "R"}, pads.Routes(0).Signals(0).PinPairs(0).RouteSegments(1).OtherInfo)
+    End Sub
+
+    <Fact>
+    Public Sub ToFileWritesLayersWithoutAPCBSectionAndAttributesWithoutAValue()
+        Dim pads As clsPADS = clsPADS.ReadFromFile(DataFile("board_mils.asc"))
+        pads.SystemParams = Nothing
+        pads.AttributeInfo.AttEntries(0).Properties("Empty") = Nothing
+        Dim written As String = IO.Path.GetTempFileName()
+
+        Assert.True(pads.ToFile(written))
+        pads = clsPADS.ReadFromFile(written)
+        Assert.Equal({"Top", "Bottom"}, pads.LayerInfo.Layers.Select(Function(l) l.LayerName).ToArray())
+        Assert.Equal("10k", pads.AttributeInfo.AttEntries(0).Properties("Value"))
+    End Sub
+
+    <Fact>
     Public Sub GetErrorInfoReportsTheMissingSections()
         Dim path As String = IO.Path.GetTempFileName()
         IO.File.WriteAllText(path, "!PADS-POWERPCB-V5.0-MILS!" & vbLf & vbLf & "*PCB*" & vbLf & "JOBNAME empty" & vbLf & vbLf & "*END*" & vbLf)
@@ -50,6 +81,9 @@ Public Class LibraryCallTests
         Assert.Equal(90.0, clsPADS.ConvertAngularUnits(900, clsPADS.AngularUnitsEnum.TenthsDegs, clsPADS.AngularUnitsEnum.Degs))
         Assert.Equal(Math.PI, clsPADS.ConvertAngularUnits(180, clsPADS.AngularUnitsEnum.Degs, clsPADS.AngularUnitsEnum.Rads))
         Assert.Equal(1800.0, clsPADS.ConvertAngularUnits(Math.PI, clsPADS.AngularUnitsEnum.Rads, clsPADS.AngularUnitsEnum.TenthsDegs))
+        Dim origin As New clsPADS.CoOrdinateData(0, 0, clsPADS.UnitsEnum.Mils)
+        Assert.Equal({900.0, 1350.0}, {New clsPADS.CoOrdinateData(10, 0, clsPADS.UnitsEnum.Mils).GetAbsAngle(origin, clsPADS.AngularUnitsEnum.TenthsDegs),
+                                      New clsPADS.CoOrdinateData(10, -10, clsPADS.UnitsEnum.Mils).GetAbsAngle(origin, clsPADS.AngularUnitsEnum.TenthsDegs)})
 
         Assert.Equal({1.5, 1.5, 0.0}, {clsPADS.ConvertToDouble("1.5"), clsPADS.ConvertToDouble("1,5"), clsPADS.ConvertToDouble("x")})
         Assert.Equal({2, 4, 0}, {clsPADS.ConvertToInteger("2,5"), clsPADS.ConvertToInteger("3.5"), clsPADS.ConvertToInteger("x")})
@@ -76,6 +110,7 @@ Public Class LibraryCallTests
         Assert.Null(clsPADS.TesselateArc(30, start, centre, 0, clsPADS.UnitsEnum.Metric))
         Assert.Equal({"0,5", "3.536,3.536", "5,0", "3.536,-3.536", "0,-5"}, xy(clsPADS.TesselateArc(45, New clsPADS.Point(0, 5, clsPADS.UnitsEnum.Metric), centre, 180, clsPADS.UnitsEnum.Metric, True)))
         Assert.Equal({"0,-5", "-3.536,-3.536", "-5,0", "-3.536,3.536", "0,5"}, xy(clsPADS.TesselateArc(45, New clsPADS.Point(0, -5, clsPADS.UnitsEnum.Metric), centre, 180, clsPADS.UnitsEnum.Metric, True)))
+        Assert.Equal({"110,0", "107.071,-7.071", "100,-10"}, xy(clsPADS.TesselateArc(45, New clsPADS.Point(110, 0, clsPADS.UnitsEnum.Mils), New clsPADS.Point(100, 0, clsPADS.UnitsEnum.Mils), 90, clsPADS.UnitsEnum.Mils, True)))
     End Sub
 
     <Fact>
@@ -130,9 +165,40 @@ Public Class LibraryCallTests
         Assert.Equal({"Tagged"}, names(ClassInfo.GetProperties(item, False, tag)))
         Assert.Equal({"Plain", "Section"}, names(ClassInfo.GetProperties(item, False, Nothing, tag)))
         Assert.Equal({"Section"}, names(ClassInfo.GetProperties(item, False, Nothing, tag, "iMiscSection")))
+        Assert.Equal({"Section"}, names(ClassInfo.GetProperties(item, False, Nothing, Nothing, "iMiscSection")))
 
         Assert.Contains(ClassInfo.GetMembers(item, False), Function(m) m.Name = "Plain")
         Assert.Equal({"Changed"}, ClassInfo.GetEvents(item, False).Select(Function(e) e.Name).ToArray())
         Assert.Contains(ClassInfo.GetMembers(New clsPADS.PinData(), True), Function(m) m.Name = "CreateInstance")
+    End Sub
+    <Fact>
+    Public Sub ConnectAllLinesSegmentsJoinsTheExtrusionsInOrder()
+        Dim oneExtrusion As New clsBaseGeometry
+        AddLine(oneExtrusion, 0, 0, 1, 0)
+        clsPADS.ConnectAllLinesSegments(oneExtrusion)
+        Assert.Equal(1, oneExtrusion.Extrusions(0).nLineSegments)
+
+        Dim geo As New clsBaseGeometry
+        AddLine(geo, 0, 0, 1, 0)
+        AddLine(geo, 3, 0, 2, 0)
+        AddLine(geo, 2, 2, 3, 2)
+        clsPADS.ConnectAllLinesSegments(geo)
+
+        Assert.Equal(1, geo.nExtrusions)
+        Assert.Equal({"0,0-1,0", "1,0-2,0", "3,0-2,0", "2,0-2,2", "2,2-3,2"}, geo.Extrusions(0).LineSegments.Select(Function(l) l.x1 & "," & l.y1 & "-" & l.x2 & "," & l.y2).ToArray())
+    End Sub
+
+    Private Shared Sub AddLine(ByVal geo As clsBaseGeometry, ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double)
+        With geo.AddExtrusion().AddLineSegment()
+            .segType = clsLineSegment.enumsegType.Line
+            .x1 = x1 : .y1 = y1 : .x2 = x2 : .y2 = y2
+        End With
+    End Sub
+
+    <Fact>
+    Public Sub ATeardropTokenListGivesBothTeardrops()
+        Dim tear As New clsPADS.RouteList.SignalInformation.PinPair.RouteSegment.Teardrop({"TEARDROP", "P", "60", "150", "R", "N", "50", "120", "R", "A"})
+
+        Assert.Equal({"P 60 150 R", "N 50 120 R A"}, {String.Join(" ", tear.PositionFlag, tear.WidthRatio, tear.LengthRatio, tear.ShapeFlag), String.Join(" ", tear.PositionFlag2, tear.WidthRatio2, tear.LengthRatio2, tear.ShapeFlag2, tear.AdjustableFlag2)})
     End Sub
 End Class

@@ -34,15 +34,37 @@ Public Class ReadFileTests
         Assert.Equal(60.0, pads.LayerInfo.Layers(0).LayerThickness)
         Assert.Equal("10k", pads.AttributeInfo.AttEntries(0).Properties("Value"))
     End Sub
+    <Theory>
+    <InlineData("*VIA*")>
+    <InlineData("*PARTDECAL*")>
+    <InlineData("*PART*")>
+    <InlineData("*ROUTE*")>
+    <InlineData("*POUR*")>
+    <InlineData("*MISC*")>
+    Public Sub AFileThatStopsBeforeASectionWithoutItsEndLineIsReadUpToThere(ByVal nextSection As String)
+        Dim text As String = IO.File.ReadAllText(DataFile("board_mils.asc"))
+        Dim path As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(path, text.Substring(0, text.IndexOf(vbLf & nextSection) + 1))
+
+        Dim pads As clsPADS = clsPADS.ReadFromFile(path)
+
+        Assert.Equal("testboard", pads.SystemParams.JobName)
+        Assert.NotNull(pads.Lines.FindByName("BOARD"))
+    End Sub
 End Class
 
 Public Class LinesHeaderTests
     <Fact>
-    Public Sub AReuseLinesHeaderKeepsBothReuseNameAndSignal()
-        Dim path As String = VariantOf("board_mils.asc", {"COPPER1          COPPER   0 0 1 0 GND", "COPPER1 COPPER 0 0 1 0 GND 0 .REUSE. INST1 RSIG"})
+    Public Sub ReuseMarkersKeepTheirNamesAndTheItemsAfterThem()
+        Dim path As String = VariantOf("board_mils.asc", {"COPPER1          COPPER   0 0 1 0 GND", "COPPER1 COPPER 0 0 1 0 GND 0 .REUSE. INST1 RSIG",
+                                                          "POUR1 GND" & vbLf, "POUR1 GND" & vbLf & ".REUSE. INST2 RSIG2" & vbLf,
+                                                          "10 N LEFT DOWN", "10 LEFT DOWN 0 .REUSE. INST3"})
 
-        Dim copper As clsPADS.LineData = clsPADS.ReadFromFile(path).Lines.FindByName("COPPER1")
+        Dim pads As clsPADS = clsPADS.ReadFromFile(path)
 
+        Dim copper As clsPADS.LineData = pads.Lines.FindByName("COPPER1")
         Assert.Equal({"INST1", "RSIG"}, {copper.ReuseName, copper.ReuseSignal})
+        Assert.Equal({"INST2", "RSIG2", "500,2000"}, {pads.CopperPours(0).ReuseInstanceName, pads.CopperPours(0).ReuseSignalName, pads.CopperPours(0).Pieces(0).Coords(0).X & "," & pads.CopperPours(0).Pieces(0).Coords(0).Y})
+        Assert.Equal("HELLO BOARD", pads.Text(0).TextString)
     End Sub
 End Class
