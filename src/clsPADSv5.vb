@@ -823,9 +823,9 @@ Partial Public Class clsPADS
             Dim curLayer As clsLayer
             Dim nextLayer As clsLayer
             If layers IsNot Nothing Then
+                Me.Units = units
                 ' "\" divides as Integer: 5 entries give bound 2, which is three slots, and 4 give
                 ' bound 1, two slots.
-                Me.Units = units
                 ReDim ChildInstances((layers.Length - 1) \ 2)
                 mUDTIndexToPADSLayerNo = New Hashtable(ChildInstances.Length)
                 For i As Int32 = layers.Length - 1 To 0 Step -2
