@@ -282,7 +282,7 @@ Partial Public Class clsPADS
 
         Public Overrides ReadOnly Property ControlStatementDescription As String
             Get
-                Return "ITEMS"
+                Return PartDecalItemsHeaderDescription
             End Get
         End Property
 

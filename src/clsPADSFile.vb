@@ -206,7 +206,6 @@ Partial Public Class clsPADS
     ''' Number to the item name, ignoring case.
     ''' </summary>
     Private Function GetPartAttributes() As Boolean
-        Dim curAttrEntry As AttributeEntry
         If Not (PartDecals Is Nothing) Then
             For Each curPartDecalItem As PartDecalItem In PartDecals
                 If (Not (AttributeInfo Is Nothing)) AndAlso (AttributeInfo.AttEntries IsNot Nothing) Then
@@ -322,7 +321,7 @@ Partial Public Class clsPADS
                 mSupportedHdrs.Add(CopperPourItemsHeader, New CopperPourItems)
                 ' A MISC section is recognised, but ReadFromFile has no branch for it, so its
                 ' content is not kept. ToFile writes a fresh MiscParameters instead.
-                mSupportedHdrs.Add("*MISC*", New MiscParameters)
+                mSupportedHdrs.Add(MiscHeader, New MiscParameters)
                 mSupportedHdrs.Add(LayerDataHeader, New LayerData)
                 mSupportedHdrs.Add(AttributesHeader, New Attributes)
                 mSupportedHdrs.Add(EndOfFileMarker, New EndOfFile)
@@ -616,7 +615,7 @@ Partial Public Class clsPADS
                             ' Further ATTRIBUTE VALUES sections are merged into the first one
                             ' rather than replacing it.
                             If curPads.AttributeInfo Is Nothing Then
-                                curPads.AttributeInfo = CType(clsSection, Attributes)
+                                curPads.AttributeInfo = curAttributes
                             Else
                                 For Each curAttInfo As AttributeEntry In curAttributes.AttEntries
                                     curPads.AttributeInfo.AddEntry(curAttInfo)

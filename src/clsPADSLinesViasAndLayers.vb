@@ -215,7 +215,7 @@ Partial Public Class clsPADS
         End Property
         Public Overrides ReadOnly Property ControlStatementDescription As String
             Get
-                Return ("ITEMS")
+                Return ViaTypeItemsHeaderDescription
             End Get
         End Property
 

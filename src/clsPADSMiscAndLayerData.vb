@@ -132,13 +132,13 @@ Partial Public Class clsPADS
 
         Public Overrides ReadOnly Property ControlStatement() As String
             Get
-                Return "*MISC*"
+                Return MiscHeader
             End Get
         End Property
 
         Public Overrides ReadOnly Property ControlStatementDescription() As String
             Get
-                Return "MISCELLANEOUS PARAMETERS"
+                Return MiscHeaderDescription
             End Get
         End Property
 

@@ -408,7 +408,7 @@ Partial Public Class clsPADS
         End Property
         Public Overrides ReadOnly Property ControlStatementDescription As String
             Get
-                Return "ITEMS"
+                Return PartTypeItemsHeaderDescription
             End Get
         End Property
 
@@ -759,7 +759,7 @@ Partial Public Class clsPADS
         End Property
         Public Overrides ReadOnly Property ControlStatementDescription As String
             Get
-                Return "ITEMS"
+                Return PartsListHeaderDescription
             End Get
         End Property
 
